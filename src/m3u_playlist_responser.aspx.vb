@@ -20,8 +20,8 @@ Partial Class tv_l_m3u_playlist_responser
         If Not Request.QueryString("listing") Is Nothing Then
             quStr = System.Web.HttpUtility.UrlDecode(Request.QueryString("listing").ToString())
 
-            mediaTitle = System.Web.HttpUtility.UrlDecode(Request.QueryString("mediaTitle").ToString())
-            sd = System.Web.HttpUtility.UrlDecode(Request.QueryString("sd").ToString())
+            mediaTitle = System.Web.HttpUtility.UrlDecode(Request.QueryString("mediaTitle"))
+            sd = System.Web.HttpUtility.UrlDecode(Request.QueryString("sd"))
             phyPath = System.Configuration.ConfigurationManager.AppSettings("tvpath").ToString()
             Dim data As String = ""
 

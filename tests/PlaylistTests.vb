@@ -24,6 +24,7 @@ Public Class PlaylistTests
                 Assert.Matches("^#EXTINF:\d+,好 S1 - " & pair.Value & "$", lines(link - 1))
                 Assert.True((Await Client.GetAsync(lines(link))).IsSuccessStatusCode)
             Next
+            Assert.Contains("/access_res_tv/test-show/plain.mp4", Await Client.GetStringAsync("m3u_playlist_responser.aspx?listing=test-show"))
         Finally
             IO.Directory.Delete(show, True)
         End Try
