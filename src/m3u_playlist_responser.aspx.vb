@@ -3,7 +3,6 @@ Partial Class tv_l_m3u_playlist_responser
 
     Dim quStr As String
     Dim phyPath As String
-    Dim strFile As String
     Dim tmp As String
     Dim tmp2 As String
     Dim regx As String
@@ -23,7 +22,6 @@ Partial Class tv_l_m3u_playlist_responser
             mediaTitle = System.Web.HttpUtility.UrlDecode(Request.QueryString("mediaTitle"))
             sd = System.Web.HttpUtility.UrlDecode(Request.QueryString("sd"))
             phyPath = System.Configuration.ConfigurationManager.AppSettings("tvpath").ToString()
-            Dim data As String = ""
 
             ' Both paths are resolved to full form first, so ".." in listing cannot leave the
             ' tvpath folder; anything outside gets a 400.
