@@ -17,7 +17,7 @@ Partial Class tv_l_m3u_playlist_responser
 
     Protected Sub Page_LoadComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.LoadComplete
         If Not Request.QueryString("listing") Is Nothing Then
-            quStr = System.Web.HttpUtility.UrlDecode(Request.QueryString("listing").ToString())
+            quStr = System.Web.HttpUtility.UrlDecode(Request.QueryString("listing"))
 
             mediaTitle = System.Web.HttpUtility.UrlDecode(Request.QueryString("mediaTitle"))
             sd = System.Web.HttpUtility.UrlDecode(Request.QueryString("sd"))
@@ -68,8 +68,7 @@ Partial Class tv_l_m3u_playlist_responser
         End If
 
         Dim filename As String = mediaTitle & sd & ".m3u"
-        Dim bytes(Int(m3u_content.Length)) As Byte
-        bytes = System.Text.Encoding.Default.GetBytes(m3u_content)
+        Dim bytes As Byte() = System.Text.Encoding.Default.GetBytes(m3u_content)
 
         Response.ContentType = "application/octet-stream"
 
