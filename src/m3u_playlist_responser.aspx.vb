@@ -3,8 +3,8 @@ Partial Class tv_l_m3u_playlist_responser
 
     Dim quStr As String
     Dim phyPath As String
-    Dim tmp As String
-    Dim tmp2 As String
+    Dim entryTitle As String
+    Dim mediaFileName As String
     Dim regx As String
     Dim m3u_content As String = "#EXTM3U"
 
@@ -32,12 +32,12 @@ Partial Class tv_l_m3u_playlist_responser
 
             For Each strFile As String In My.Computer.FileSystem.GetFiles(phyPath & quStr, Microsoft.VisualBasic.FileIO.SearchOption.SearchTopLevelOnly, "*.*")
                 Try
-                    tmp = My.Computer.FileSystem.GetName(strFile)
-                    tmp2 = tmp
-                    If tmp2.EndsWith(".m3u") Then
+                    entryTitle = My.Computer.FileSystem.GetName(strFile)
+                    mediaFileName = entryTitle
+                    If mediaFileName.EndsWith(".m3u") Then
                         Continue For
                     End If
-                    regx = System.Text.RegularExpressions.Regex.Match(tmp, "EP[0-9]+|E[0-9]+|第[0-9]+集|C[0-9]+").Value
+                    regx = System.Text.RegularExpressions.Regex.Match(entryTitle, "EP[0-9]+|E[0-9]+|第[0-9]+集|C[0-9]+").Value
                     If Not regx = "" Then
                         ' "EP" must be replaced before "E", or "EP12" would become "第P12集".
                         ' Example: "E05" gives "第05集".
@@ -54,12 +54,12 @@ Partial Class tv_l_m3u_playlist_responser
                             regx = regx & "集"
                         End If
                         ' A name with no episode match keeps its whole file name as the title.
-                        tmp = regx
+                        entryTitle = regx
                     End If
                     '#EXTINF:1234,第一集 允许下载
                     '第二行链接
-                    m3u_content = m3u_content & vbCrLf & "#EXTINF:" & scanCount & "," & mediaTitle & " " & sd & " - " & tmp
-                    m3u_content = m3u_content & vbCrLf & "http://" & host & "/access_res_tv/" & quStr.Replace("\", "/") & "/" & tmp2
+                    m3u_content = m3u_content & vbCrLf & "#EXTINF:" & scanCount & "," & mediaTitle & " " & sd & " - " & entryTitle
+                    m3u_content = m3u_content & vbCrLf & "http://" & host & "/access_res_tv/" & quStr.Replace("\", "/") & "/" & mediaFileName
 
                     scanCount = scanCount + 1
                 Catch ex As Exception
